@@ -15,11 +15,7 @@ namespace org.vallerel.bkt.core.test {
 
 		public SyncTagTest() {
 		}
-		/// <summary>
-		/// Runs once for the whole fixture, not before each test, so node state is not reset
-		/// between tests.
-		/// </summary>
-		[TestFixtureSetUp]
+		[SetUp]
 		public void init() {
 			leftRoot = FileMeta.CreateRoot("r1");
 			rightRoot = FileMeta.CreateRoot("r2");

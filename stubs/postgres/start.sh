@@ -6,7 +6,7 @@
 set -euo pipefail
 here=$(cd "$(dirname "$0")" && pwd)
 port=${PGPORT:-54329}
-data=${TMPDIR:-/tmp}/backend-pg-$port
+data=/tmp/backend-pg-$port
 bin=$(ls -d /usr/lib/postgresql/*/bin | sort -V | tail -n 1)
 if ! "$bin/pg_isready" -q -h 127.0.0.1 -p "$port"; then
   rm -rf "$data"

@@ -2,7 +2,6 @@
 ' src/Syncer/clsIRD_Nepal.vb calls. The bill API's settings come from the host program's
 ' appSettings (IRDNepalURL, IRDNepalUserName, IRDNepalPassword).
 Imports System.Configuration
-Imports System.IO
 Imports System.Net
 
 Namespace eZeeNextGen.Core

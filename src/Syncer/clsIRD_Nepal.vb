@@ -156,9 +156,9 @@ Public Class clsIRD_Nepal
             objDO.AddParameter("@fDate", SqlDbType.NVarChar, eZeeDataType.DATETIME_SIZE, GetNepaliDate(Today).ToString("MM/dd/yyyy"))
 
             If mblnIsPOS = True Then
-                ' Line amounts are summed in the derived table, one row per receipt and
-                ' taxexcempt2 value. Lines with isvoid = 1 are left out, and tax_exempted_sales is
-                ' nonzero only on the exempt row. total_sales adds the line totals with tax,
+                ' Line amounts are summed in the derived table, one row per receipt. Lines with
+                ' isvoid = 1 are left out, and tax_exempted_sales sums only the lines with
+                ' taxexcempt2 = 1. total_sales adds the line totals with tax,
                 ' narration and surcharge_amount, then subtracts the item and bill discounts. For
                 ' example, lines worth 1000 with 130 tax, a 50 surcharge and a 100 discount give
                 ' 1080. Because of the LEFT JOIN, a receipt with no live lines still returns a row
@@ -196,11 +196,11 @@ Public Class clsIRD_Nepal
                 "       SELECT " & _
                 "           SUM((posreceipt_tran.rate * posreceipt_tran.quantity) + total_tax) AS taxable_sales " & _
                 "           , SUM((posreceipt_tran.rate * posreceipt_tran.quantity) + tax1_amount) AS taxable_sales_vat " & _
-                "           , CASE taxexcempt2 WHEN 1 THEN SUM((posreceipt_tran.rate * posreceipt_tran.quantity) + tax1_amount) ELSE 0 END AS tax_exempted_sales " & _
+                "           , SUM(CASE taxexcempt2 WHEN 1 THEN (posreceipt_tran.rate * posreceipt_tran.quantity) + tax1_amount ELSE 0 END) AS tax_exempted_sales " & _
                 "           ,receiptunkid " & _
                 "       FROM posreceipt_tran " & _
                 "       WHERE isvoid = 0 AND receiptunkid = @receiptunkid " & _
-                "       GROUP BY receiptunkid,taxexcempt2 " & _
+                "       GROUP BY receiptunkid " & _
                 "   ) AS posreceipt_tran ON posreceipt_tran.receiptunkid = posreceipt_master.receiptunkid " & _
                 "   LEFT JOIN posguest_master ON posguest_master.guestunkid =  posreceipt_master.guestunkid " & _
                 "WHERE posreceipt_master.receiptunkid = @receiptunkid AND posreceipt_master.isvoid = 0 " & _
@@ -391,11 +391,11 @@ Public Class clsIRD_Nepal
                                  "       SELECT " & _
                                  "           SUM((posreceipt_tran.rate * posreceipt_tran.quantity) + total_tax) AS taxable_sales " & _
                                  "           , SUM((posreceipt_tran.rate * posreceipt_tran.quantity) + tax1_amount) AS taxable_sales_vat " & _
-                                 "           , CASE taxexcempt2 WHEN 1 THEN SUM((posreceipt_tran.rate * posreceipt_tran.quantity) + tax1_amount) ELSE 0 END AS tax_exempted_sales " & _
+                                 "           , SUM(CASE taxexcempt2 WHEN 1 THEN (posreceipt_tran.rate * posreceipt_tran.quantity) + tax1_amount ELSE 0 END) AS tax_exempted_sales " & _
                                  "           ,receiptunkid " & _
                                  "       FROM posreceipt_tran " & _
                                  "       WHERE isvoid = 1 AND receiptunkid = @receiptunkid " & _
-                                 "       GROUP BY receiptunkid,taxexcempt2 " & _
+                                 "       GROUP BY receiptunkid " & _
                                  "   ) AS posreceipt_tran ON posreceipt_tran.receiptunkid = posreceipt_master.receiptunkid " & _
                                  "   LEFT JOIN posguest_master ON posguest_master.guestunkid =  posreceipt_master.guestunkid " & _
                                  "WHERE posreceipt_master.receiptunkid = @receiptunkid AND posreceipt_master.isvoid = 1 " & _
@@ -580,11 +580,11 @@ Public Class clsIRD_Nepal
                 "       SELECT " & _
                 "           SUM((posreceipt_tran.rate * posreceipt_tran.quantity) + total_tax) AS taxable_sales " & _
                 "           , SUM((posreceipt_tran.rate * posreceipt_tran.quantity) + tax1_amount) AS taxable_sales_vat " & _
-                "           , CASE taxexcempt2 WHEN 1 THEN SUM((posreceipt_tran.rate * posreceipt_tran.quantity) + tax1_amount) ELSE 0 END AS tax_exempted_sales " & _
+                "           , SUM(CASE taxexcempt2 WHEN 1 THEN (posreceipt_tran.rate * posreceipt_tran.quantity) + tax1_amount ELSE 0 END) AS tax_exempted_sales " & _
                 "           ,receiptunkid " & _
                 "       FROM posreceipt_tran " & _
                 "       WHERE isvoid = 0 " & _
-                "       GROUP BY receiptunkid,taxexcempt2 " & _
+                "       GROUP BY receiptunkid " & _
                 "   ) AS posreceipt_tran ON posreceipt_tran.receiptunkid = posreceipt_master.receiptunkid " & _
                 "   LEFT JOIN posguest_master ON posguest_master.guestunkid =  posreceipt_master.guestunkid " & _
                 "WHERE posreceipt_master.isird_sync = 0 AND posreceipt_master.isvoid = 0 "
@@ -905,11 +905,11 @@ Public Class clsIRD_Nepal
                                      "       SELECT " & _
                                      "           SUM((posreceipt_tran.rate * posreceipt_tran.quantity) + total_tax) AS taxable_sales " & _
                                      "           , SUM((posreceipt_tran.rate * posreceipt_tran.quantity) + tax1_amount) AS taxable_sales_vat " & _
-                                     "           , CASE taxexcempt2 WHEN 1 THEN SUM((posreceipt_tran.rate * posreceipt_tran.quantity) + tax1_amount) ELSE 0 END AS tax_exempted_sales " & _
+                                     "           , SUM(CASE taxexcempt2 WHEN 1 THEN (posreceipt_tran.rate * posreceipt_tran.quantity) + tax1_amount ELSE 0 END) AS tax_exempted_sales " & _
                                      "           ,receiptunkid " & _
                                      "       FROM posreceipt_tran " & _
                                      "       WHERE isvoid = 1 " & _
-                                     "       GROUP BY receiptunkid,taxexcempt2 " & _
+                                     "       GROUP BY receiptunkid " & _
                                      "   ) AS posreceipt_tran ON posreceipt_tran.receiptunkid = posreceipt_master.receiptunkid " & _
                                      "   LEFT JOIN posguest_master ON posguest_master.guestunkid =  posreceipt_master.guestunkid " & _
                                      "WHERE posreceipt_master.isird_sync = 0 AND posreceipt_master.isvoid = 1 "

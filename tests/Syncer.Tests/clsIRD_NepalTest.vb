@@ -71,6 +71,14 @@ Public Class clsIRD_NepalTest
     End Sub
 
     ''' <summary>
+    ''' A tax-exempt line worth 200 on that receipt.
+    ''' </summary>
+    Private Shared Sub AddExemptLine(ByVal intId As Integer, ByVal intVoid As Integer)
+        Exec("INSERT INTO posreceipt_tran (receiptunkid, rate, quantity, total_tax, tax1_amount, taxexcempt2, isvoid) " &
+             "VALUES (@p0, @p1, @p2, @p3, @p3, @p4, @p5)", intId, 100, 2, 0, 1, intVoid)
+    End Sub
+
+    ''' <summary>
     ''' A checked-out stay with rent 5000, discount 500, tax1 450 and tax2 676, cancelled the next day.
     ''' </summary>
     Private Shared Sub AddStay(ByVal intId As Integer, ByVal dtCheckOut As Date, ByVal intVoid As Integer, Optional ByVal intSync As Integer = 0)
@@ -114,6 +122,15 @@ Public Class clsIRD_NepalTest
         Assert.IsTrue(CBool(dicBill("isrealtime")))
         Assert.AreEqual("hotel_user", dicBill("username"))
         Assert.AreEqual("s3cret", dicBill("password"))
+
+        ' With an exempt line too, the receipt is still one bill with its master amounts once.
+        AddExemptLine(1, 0)
+        objIRD.SendBillViewModel(1, True)
+        Assert.AreEqual(3, mobjApi.Paths.Count)
+        dicBill = LastPosted()
+        Assert.AreEqual(1280, CDbl(dicBill("total_sales")))
+        Assert.AreEqual(130, CDbl(dicBill("vat")))
+        Assert.AreEqual(200, CDbl(dicBill("tax_exempted_sales")))
     End Sub
 
     <Test>
@@ -144,6 +161,7 @@ Public Class clsIRD_NepalTest
     <Test>
     Public Sub SendBillViewReturnModelPostsCreditNotesForVoidedReceiptsAndStays()
         AddReceipt(2, #1/20/2024#, 1)
+        AddExemptLine(2, 1)
         AddStay(11, #2/5/2024#, 1)
         AddMiti(#2/6/2024#, "2080-10-23")
 
@@ -158,7 +176,7 @@ Public Class clsIRD_NepalTest
         Assert.AreEqual("R-2", dicPos("credit_note_number"))
         Assert.AreEqual("R-2", dicPos("ref_invoice_number"))
         Assert.AreEqual("Wrong table", dicPos("reason_for_return"))
-        Assert.AreEqual(1080, CDbl(dicPos("total_sales")))
+        Assert.AreEqual(1280, CDbl(dicPos("total_sales")))
         Assert.AreEqual("CN-11", dicFd("credit_note_number"))
         Assert.AreEqual("B-11", dicFd("ref_invoice_number"))
         Assert.AreEqual("Guest disputed", dicFd("reason_for_return"))
@@ -198,6 +216,8 @@ Public Class clsIRD_NepalTest
         AddReceipt(1, #1/10/2024 11:59:00 PM#, 0)
         AddReceipt(2, #1/12/2024#, 0, 1)
         AddReceipt(3, #1/14/2024#, 1)
+        AddExemptLine(1, 0)
+        AddExemptLine(3, 1)
         AddStay(10, #1/15/2024#, 0)
         AddStay(11, #3/1/2024#, 0)
         AddStay(12, #1/16/2024#, 1)

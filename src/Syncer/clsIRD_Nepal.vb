@@ -365,7 +365,7 @@ Public Class clsIRD_Nepal
                                        ", 'F/Y '  + (CASE WHEN (MONTH(GETDATE())) <= 3 THEN CONVERT(VARCHAR(4), YEAR(GETDATE()) - 1) " & _
                                        "+ '-' " & _
                                        "+ CONVERT(VARCHAR(4), YEAR(GETDATE()) % 100) " & _
-                                       "ELSE CONVERT(VARCHAR(4), YEAR(GETDATE()) % 100) " & _
+                                       "ELSE CONVERT(VARCHAR(4), YEAR(GETDATE())) " & _
                                        "+ '-' + CONVERT(VARCHAR(4), (YEAR(GETDATE()) % 100) + 1) " & _
                                        "END) AS fiscal_year " & _
                                        ", receipt_no AS ref_invoice_number " & _
@@ -420,7 +420,7 @@ Public Class clsIRD_Nepal
                                    "ISNULL(a.Partyname,'Anonymous') AS buyer_name, " & _
                                    "'F/Y ' + (CASE WHEN (MONTH(GETDATE())) <= 3 " & _
                                                       "THEN CONVERT(VARCHAR(4), YEAR(GETDATE()) - 1) + '-' + CONVERT(VARCHAR(4), YEAR(GETDATE()) % 100) " & _
-                                                      "ELSE CONVERT(VARCHAR(4), YEAR(GETDATE()) % 100) + '-' + CONVERT(VARCHAR(4), (YEAR(GETDATE()) % 100) + 1) " & _
+                                                      "ELSE CONVERT(VARCHAR(4), YEAR(GETDATE())) + '-' + CONVERT(VARCHAR(4), (YEAR(GETDATE()) % 100) + 1) " & _
                                                   "END) AS fiscal_year, " & _
                                    "a.BillNo AS ref_invoice_number, " & _
                                    "a.CR_note_no AS credit_note_number, " & _
@@ -555,7 +555,7 @@ Public Class clsIRD_Nepal
                     ", 'F/Y '  + (CASE WHEN (MONTH(GETDATE())) <= 3 THEN CONVERT(VARCHAR(4), YEAR(GETDATE()) - 1) " & _
                     "+ '-' " & _
                     "+ CONVERT(VARCHAR(4), YEAR(GETDATE()) % 100) " & _
-                    "ELSE CONVERT(VARCHAR(4), YEAR(GETDATE()) % 100) " & _
+                    "ELSE CONVERT(VARCHAR(4), YEAR(GETDATE())) " & _
                     "+ '-' + CONVERT(VARCHAR(4), (YEAR(GETDATE()) % 100) + 1) " & _
                     "END) AS fiscal_year " & _
                     ", receipt_no AS invoice_number " & _
@@ -621,7 +621,7 @@ Public Class clsIRD_Nepal
                              "ISNULL(a.CustPanNo,'123456789') AS buyer_pan, " & _
                              "ISNULL(a.Partyname,'Anonymous') AS buyer_name, " & _
                              "'F/Y ' + (CASE WHEN (MONTH(GETDATE())) <= 3 THEN CONVERT(VARCHAR(4), YEAR(GETDATE()) - 1) + '-' + CONVERT(VARCHAR(4), YEAR(GETDATE()) % 100) " & _
-                                    "ELSE CONVERT(VARCHAR(4), YEAR(GETDATE()) % 100) + '-' + CONVERT(VARCHAR(4), (YEAR(GETDATE()) % 100) + 1) " & _
+                                    "ELSE CONVERT(VARCHAR(4), YEAR(GETDATE())) + '-' + CONVERT(VARCHAR(4), (YEAR(GETDATE()) % 100) + 1) " & _
                                     "END) AS fiscal_year, " & _
                              "a.BillNo AS invoice_number, " & _
                              "a.Date AS invoice_date, " & _
@@ -764,7 +764,7 @@ Public Class clsIRD_Nepal
                                          "ISNULL(a.Partyname,'Anonymous') AS buyer_name, " & _
                                          "'F/Y ' + (CASE WHEN (MONTH(GETDATE())) <= 3 " & _
                                                             "THEN CONVERT(VARCHAR(4), YEAR(GETDATE()) - 1) + '-' + CONVERT(VARCHAR(4), YEAR(GETDATE()) % 100) " & _
-                                                            "ELSE CONVERT(VARCHAR(4), YEAR(GETDATE()) % 100) + '-' + CONVERT(VARCHAR(4), (YEAR(GETDATE()) % 100) + 1) " & _
+                                                            "ELSE CONVERT(VARCHAR(4), YEAR(GETDATE())) + '-' + CONVERT(VARCHAR(4), (YEAR(GETDATE()) % 100) + 1) " & _
                                                         "END) AS fiscal_year, " & _
                                          "a.BillNo AS ref_invoice_number, " & _
                                          "a.CR_note_no AS credit_note_number, " & _
@@ -879,7 +879,7 @@ Public Class clsIRD_Nepal
                                            ", 'F/Y '  + (CASE WHEN (MONTH(GETDATE())) <= 3 THEN CONVERT(VARCHAR(4), YEAR(GETDATE()) - 1) " & _
                                            "+ '-' " & _
                                            "+ CONVERT(VARCHAR(4), YEAR(GETDATE()) % 100) " & _
-                                           "ELSE CONVERT(VARCHAR(4), YEAR(GETDATE()) % 100) " & _
+                                           "ELSE CONVERT(VARCHAR(4), YEAR(GETDATE())) " & _
                                            "+ '-' + CONVERT(VARCHAR(4), (YEAR(GETDATE()) % 100) + 1) " & _
                                            "END) AS fiscal_year " & _
                                            ", receipt_no AS ref_invoice_number " & _

@@ -90,6 +90,14 @@ Public Class clsIRD_NepalTest
         Exec("INSERT INTO fdrental_info (tranunkid, rent, discount, tax1, tax2) VALUES (@p0, @p1, @p2, @p3, @p4)", intId, 5000, 500, 450, 676)
     End Sub
 
+    ''' <summary>
+    ''' The 'F/Y' fiscal year of today, in which credit notes and the lists are sent: it turns over after March.
+    ''' </summary>
+    Private Shared Function FiscalYear() As String
+        Dim intYear As Integer = If(Today.Month <= 3, Today.Year - 1, Today.Year)
+        Return "F/Y " & intYear & "-" & (intYear Mod 100 + 1)
+    End Function
+
     Private Function LastPosted() As Dictionary(Of String, Object)
         Return CType(New JavaScriptSerializer().DeserializeObject(mobjApi.Bodies.Last()), Dictionary(Of String, Object))
     End Function
@@ -185,6 +193,7 @@ Public Class clsIRD_NepalTest
         For Each dicNote As Dictionary(Of String, Object) In {dicPos, dicFd}
             Assert.AreEqual("hotel_user", dicNote("username"))
             Assert.AreEqual("s3cret", dicNote("password"))
+            Assert.AreEqual(FiscalYear(), dicNote("fiscal_year"))
         Next
     End Sub
 
@@ -208,6 +217,9 @@ Public Class clsIRD_NepalTest
     End Sub
 
     Private Shared Function Listed(ByVal ds As DataSet) As String
+        For Each dr As DataRow In ds.Tables(0).Rows
+            Assert.AreEqual(FiscalYear(), dr("fiscal_year"))
+        Next
         Return String.Join(" ", ds.Tables(0).Rows.Cast(Of DataRow)().Select(Function(dr) dr("Application") & dr("unkid")).OrderBy(Function(s) s))
     End Function
 

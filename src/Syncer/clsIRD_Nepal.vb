@@ -219,9 +219,8 @@ Public Class clsIRD_Nepal
                 ' rows whose LEFT JOIN found nothing. Worked row with tax2 > 0: rent 5000,
                 ' discount 500, FlatDiscount 200, tax1 450 and tax2 676 give total_sales 5626,
                 ' taxable_sales_vat 4750 and tax_exempted_sales 0. With tax2 = 0 the same row
-                ' counts 4950 as exempt. The FlatDiscount subquery has no SUM, so it expects at
-                ' most one fddiscount_tran row per transaction; more than one raises an SQL error,
-                ' which is logged. A guest with no custom_no is sent with an empty buyer_pan,
+                ' counts 4950 as exempt. FlatDiscount sums the transaction's fddiscount_tran rows
+                ' and comes off taxable_sales_vat once, when a row is taxable. A guest with no custom_no is sent with an empty buyer_pan,
                 ' because the inner query already turns NULL into ''.
                 strQ = "SELECT " & _
                     "(SELECT hotel_registration5 FROM cfhotel_master) AS seller_pan, " & _
@@ -235,7 +234,7 @@ Public Class clsIRD_Nepal
                              "a.BillNo AS invoice_number, " & _
                              "a.Date AS invoice_date, " & _
                              "SUM(rent - a.discount + a.tax1 + a.tax2) AS total_sales, " & _
-                             "SUM(CASE WHEN tax2 > 0 THEN (a.rent - (discount + FlatDiscount) + tax1) ELSE 0 END) AS taxable_sales_vat, " & _
+                             "SUM(CASE WHEN tax2 > 0 THEN (a.rent - discount + tax1) ELSE 0 END) - MAX(CASE WHEN tax2 > 0 THEN FlatDiscount ELSE 0 END) AS taxable_sales_vat, " & _
                              "SUM(tax2) AS vat, " & _
                              "0 AS excisable_amount, " & _
                              "0 AS excise, " & _
@@ -258,7 +257,7 @@ Public Class clsIRD_Nepal
                              "ISNULL(fdtran_info.bill_no, '') AS BillNo, " & _
                              "ISNULL(rent, 0) AS rent, " & _
                              "ISNULL(discount, 0) AS discount, " & _
-                             "ISNULL((Select fddiscount_tran.discount_amount from fddiscount_tran where fddiscount_tran.tranunkid = fdtran_info.tranunkid),0) AS FlatDiscount, " & _
+                             "ISNULL((Select sum(fddiscount_tran.discount_amount) from fddiscount_tran where fddiscount_tran.tranunkid = fdtran_info.tranunkid),0) AS FlatDiscount, " & _
                              "ISNULL(tax1, 0) AS tax1, " & _
                              "ISNULL(tax2, 0) tax2, " & _
                              "ISNULL(tax3, 0) tax3, " & _
@@ -292,7 +291,7 @@ Public Class clsIRD_Nepal
                                    "ISNULL(bill_no, '') AS BillNo, " & _
                                    "ISNULL(fdcharges_tran.charge_amount, 0) AS rent, " & _
                                    "ISNULL(discount_amount, 0) AS discount, " & _
-                                   "ISNULL((Select fddiscount_tran.discount_amount from fddiscount_tran where fddiscount_tran.tranunkid = fdtran_info.tranunkid),0) AS FlatDiscount, " & _
+                                   "ISNULL((Select sum(fddiscount_tran.discount_amount) from fddiscount_tran where fddiscount_tran.tranunkid = fdtran_info.tranunkid),0) AS FlatDiscount, " & _
                                    "ISNULL(tax1_amount, 0) AS tax1, " & _
                                    "ISNULL(tax2_amount, 0) AS tax2, " & _
                                    "ISNULL(tax3_amount, 0) AS tax3, " & _
@@ -427,7 +426,7 @@ Public Class clsIRD_Nepal
                                    "a.Date AS credit_note_date, " & _
                                    "a.reason_for_return, " & _
                                    "SUM(rent - a.discount + a.tax1 + a.tax2) AS total_sales, " & _
-                                   "SUM(CASE WHEN tax2 > 0 THEN (a.rent - (discount + FlatDiscount) + tax1) ELSE 0 END) AS taxable_sales_vat, " & _
+                                   "SUM(CASE WHEN tax2 > 0 THEN (a.rent - discount + tax1) ELSE 0 END) - MAX(CASE WHEN tax2 > 0 THEN FlatDiscount ELSE 0 END) AS taxable_sales_vat, " & _
                                    "SUM(tax2) AS vat, " & _
                                    "0 AS excisable_amount, " & _
                                    "0 AS excise, " & _
@@ -451,7 +450,7 @@ Public Class clsIRD_Nepal
                                             "ISNULL(fdtran_info.cancelation_no, '') AS CR_note_no, " & _
                                             "ISNULL(rent, 0) AS rent, " & _
                                             "ISNULL(discount, 0) AS discount, " & _
-                                            "ISNULL((Select fddiscount_tran.discount_amount from fddiscount_tran where fddiscount_tran.tranunkid = fdtran_info.tranunkid),0) AS FlatDiscount, " & _
+                                            "ISNULL((Select sum(fddiscount_tran.discount_amount) from fddiscount_tran where fddiscount_tran.tranunkid = fdtran_info.tranunkid),0) AS FlatDiscount, " & _
                                             "ISNULL(tax1, 0) AS tax1, " & _
                                             "ISNULL(tax2, 0) tax2, " & _
                                             "ISNULL(tax3, 0) tax3, " & _
@@ -483,7 +482,7 @@ Public Class clsIRD_Nepal
                                             "ISNULL(fdtran_info.cancelation_no, '') AS CR_note_no, " & _
                                             "ISNULL(fdcharges_tran.charge_amount, 0) AS rent, " & _
                                             "ISNULL(discount_amount, 0) AS discount, " & _
-                                            "ISNULL((Select fddiscount_tran.discount_amount from fddiscount_tran where fddiscount_tran.tranunkid = fdtran_info.tranunkid),0) AS FlatDiscount, " & _
+                                            "ISNULL((Select sum(fddiscount_tran.discount_amount) from fddiscount_tran where fddiscount_tran.tranunkid = fdtran_info.tranunkid),0) AS FlatDiscount, " & _
                                             "ISNULL(tax1_amount, 0) AS tax1, " & _
                                             "ISNULL(tax2_amount, 0) AS tax2, " & _
                                             "ISNULL(tax3_amount, 0) AS tax3, " & _
@@ -626,7 +625,7 @@ Public Class clsIRD_Nepal
                              "a.BillNo AS invoice_number, " & _
                              "a.Date AS invoice_date, " & _
                              "SUM(rent - a.discount + a.tax1 + a.tax2) AS total_sales, " & _
-                             "SUM(CASE WHEN tax2 > 0 THEN (a.rent - (discount + FlatDiscount) + tax1) ELSE 0 END) AS taxable_sales_vat, " & _
+                             "SUM(CASE WHEN tax2 > 0 THEN (a.rent - discount + tax1) ELSE 0 END) - MAX(CASE WHEN tax2 > 0 THEN FlatDiscount ELSE 0 END) AS taxable_sales_vat, " & _
                              "SUM(tax2) AS vat, " & _
                              "0 AS excisable_amount, " & _
                              "0 AS excise, " & _
@@ -771,7 +770,7 @@ Public Class clsIRD_Nepal
                                          "a.Date AS credit_note_date, " & _
                                          "a.reason_for_return, " & _
                                          "SUM(rent - a.discount + a.tax1 + a.tax2) AS total_sales, " & _
-                                         "SUM(CASE WHEN tax2 > 0 THEN (a.rent - (discount + FlatDiscount) + tax1) ELSE 0 END) AS taxable_sales_vat, " & _
+                                         "SUM(CASE WHEN tax2 > 0 THEN (a.rent - discount + tax1) ELSE 0 END) - MAX(CASE WHEN tax2 > 0 THEN FlatDiscount ELSE 0 END) AS taxable_sales_vat, " & _
                                          "SUM(tax2) AS vat, " & _
                                          "0 AS excisable_amount, " & _
                                          "0 AS excise, " & _
@@ -795,7 +794,7 @@ Public Class clsIRD_Nepal
                                                       "ISNULL(fdtran_info.cancelation_no, '') AS CR_note_no, " & _
                                                       "ISNULL(rent, 0) AS rent, " & _
                                                       "ISNULL(discount, 0) AS discount, " & _
-                                                      "ISNULL((Select fddiscount_tran.discount_amount from fddiscount_tran where fddiscount_tran.tranunkid = fdtran_info.tranunkid),0) AS FlatDiscount, " & _
+                                                      "ISNULL((Select sum(fddiscount_tran.discount_amount) from fddiscount_tran where fddiscount_tran.tranunkid = fdtran_info.tranunkid),0) AS FlatDiscount, " & _
                                                       "ISNULL(tax1, 0) AS tax1, " & _
                                                       "ISNULL(tax2, 0) tax2, " & _
                                                       "ISNULL(tax3, 0) tax3, " & _
@@ -834,7 +833,7 @@ Public Class clsIRD_Nepal
                                         "ISNULL(fdtran_info.cancelation_no, '') AS CR_note_no, " & _
                                         "ISNULL(fdcharges_tran.charge_amount, 0) AS rent, " & _
                                         "ISNULL(discount_amount, 0) AS discount, " & _
-                                        "ISNULL((Select fddiscount_tran.discount_amount from fddiscount_tran where fddiscount_tran.tranunkid = fdtran_info.tranunkid),0) AS FlatDiscount, " & _
+                                        "ISNULL((Select sum(fddiscount_tran.discount_amount) from fddiscount_tran where fddiscount_tran.tranunkid = fdtran_info.tranunkid),0) AS FlatDiscount, " & _
                                         "ISNULL(tax1_amount, 0) AS tax1, " & _
                                         "ISNULL(tax2_amount, 0) AS tax2, " & _
                                         "ISNULL(tax3_amount, 0) AS tax3, " & _

@@ -93,6 +93,13 @@ Public Class clsIRD_NepalTest
     ''' <summary>
     ''' The 'F/Y' fiscal year of today, in which credit notes and the lists are sent: it turns over after March.
     ''' </summary>
+    ''' <summary>
+    ''' Flat discounts of 150 and 50 on that stay.
+    ''' </summary>
+    Private Shared Sub AddFlatDiscounts(ByVal intId As Integer)
+        Exec("INSERT INTO fddiscount_tran (tranunkid, discount_amount) VALUES (@p0, @p1), (@p0, @p2)", intId, 150, 50)
+    End Sub
+
     Private Shared Function FiscalYear() As String
         Dim intYear As Integer = If(Today.Month <= 3, Today.Year - 1, Today.Year)
         Return "F/Y " & intYear & "-" & (intYear Mod 100 + 1)
@@ -147,16 +154,16 @@ Public Class clsIRD_NepalTest
         AddStay(10, #2/5/2024 11:00:00 AM#, 0)
         Exec("INSERT INTO fdcharges_tran (tranunkid, charge_amount, discount_amount, tax1_amount, tax2_amount, isvoid) " &
              "VALUES (@p0, @p1, @p2, @p3, @p4, @p3)", 10, 1000, 100, 0, 117)
-        Exec("INSERT INTO fddiscount_tran (tranunkid, discount_amount) VALUES (@p0, @p1)", 10, 200)
+        AddFlatDiscounts(10)
 
         Call New clsIRD_Nepal(False).SendBillViewModel(10, False)
 
         Assert.AreEqual("1,0", Flags("fdtran_info", "tranunkid", 10))
         Dim dicBill As Dictionary(Of String, Object) = LastPosted()
-        ' Rent 5000 - 500 + 450 + 676 and charge 1000 - 100 + 117; the flat 200 comes off each row's
-        ' taxable amount.
+        ' Rent 5000 - 500 + 450 + 676 and charge 1000 - 100 + 117; the flat 150 + 50 comes off the
+        ' taxable amount once.
         Assert.AreEqual(6643, CDbl(dicBill("total_sales")))
-        Assert.AreEqual(5450, CDbl(dicBill("taxable_sales_vat")))
+        Assert.AreEqual(5650, CDbl(dicBill("taxable_sales_vat")))
         Assert.AreEqual(793, CDbl(dicBill("vat")))
         Assert.AreEqual(0, CDbl(dicBill("tax_exempted_sales")))
         Assert.AreEqual("Sita Sharma", dicBill("buyer_name"))
@@ -171,6 +178,7 @@ Public Class clsIRD_NepalTest
         AddReceipt(2, #1/20/2024#, 1)
         AddExemptLine(2, 1)
         AddStay(11, #2/5/2024#, 1)
+        AddFlatDiscounts(11)
         AddMiti(#2/6/2024#, "2080-10-23")
 
         Call New clsIRD_Nepal(True).SendBillViewReturnModel(2, False)
@@ -233,6 +241,7 @@ Public Class clsIRD_NepalTest
         AddStay(10, #1/15/2024#, 0)
         AddStay(11, #3/1/2024#, 0)
         AddStay(12, #1/16/2024#, 1)
+        AddFlatDiscounts(12)
         AddStay(13, #3/2/2024#, 1)
         AddStay(14, #1/17/2024#, 1, 1)
         Dim objIRD As New clsIRD_Nepal

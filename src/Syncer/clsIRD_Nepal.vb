@@ -251,7 +251,7 @@ Public Class clsIRD_Nepal
                       "fdtran_info.tranunkid, " & _
                              "CASE " & _
                                  "WHEN ISNULL(fdcityledger_master.account_name, '') <> '' THEN ISNULL(fdcityledger_master.account_name, '') " & _
-                                 "ELSE ISNULL(fdguest_master.first_name + ' ' + fdguest_master.last_name, 0) " & _
+                                 "ELSE ISNULL(fdguest_master.first_name + ' ' + fdguest_master.last_name, 'Anonymous') " & _
                              "END AS Partyname, " & _
                              "ISNULL(dbo.fdguest_master.custom_no, '') AS CustPanNo, " & _
                              "ISNULL(fdtran_info.bill_no, '') AS BillNo, " & _
@@ -285,7 +285,7 @@ Public Class clsIRD_Nepal
                              "fdtran_info.tranunkid, " & _
                                    "CASE " & _
                                        "WHEN ISNULL(fdcityledger_master.account_name, '') <> '' THEN ISNULL(fdcityledger_master.account_name, '') " & _
-                                       "ELSE ISNULL(fdguest_master.first_name + ' ' + fdguest_master.last_name, 0) " & _
+                                       "ELSE ISNULL(fdguest_master.first_name + ' ' + fdguest_master.last_name, 'Anonymous') " & _
                                    "END AS Partyname, " & _
                                    "ISNULL(dbo.fdguest_master.custom_no, '') AS CustPanNo, " & _
                                    "ISNULL(bill_no, '') AS BillNo, " & _
@@ -443,7 +443,7 @@ Public Class clsIRD_Nepal
                                             "fdtran_info.cancel_date AS Date, " & _
                                             "fdtran_info.tranunkid, " & _
                                             "CASE WHEN ISNULL(fdcityledger_master.account_name, '') <> '' THEN ISNULL(fdcityledger_master.account_name, '') " & _
-                                                 "ELSE ISNULL(fdguest_master.first_name + ' ' + fdguest_master.last_name, 0) " & _
+                                                 "ELSE ISNULL(fdguest_master.first_name + ' ' + fdguest_master.last_name, 'Anonymous') " & _
                                             "END AS Partyname, " & _
                                             "ISNULL(dbo.fdguest_master.custom_no, '') AS CustPanNo, " & _
                                             "ISNULL(fdtran_info.bill_no, '') AS BillNo, " & _
@@ -475,7 +475,7 @@ Public Class clsIRD_Nepal
                                         "UNION ALL " & _
                                         "SELECT fdtran_info.cancel_date AS Date, " & _
                                             "fdtran_info.tranunkid, " & _
-                                            "CASE WHEN ISNULL(fdcityledger_master.account_name, '') <> '' THEN ISNULL(fdcityledger_master.account_name, '') ELSE ISNULL(fdguest_master.first_name + ' ' + fdguest_master.last_name, 0) " & _
+                                            "CASE WHEN ISNULL(fdcityledger_master.account_name, '') <> '' THEN ISNULL(fdcityledger_master.account_name, '') ELSE ISNULL(fdguest_master.first_name + ' ' + fdguest_master.last_name, 'Anonymous') " & _
                                             "END AS Partyname, " & _
                                             "ISNULL(dbo.fdguest_master.custom_no, '') AS CustPanNo, " & _
                                             "ISNULL(bill_no, '') AS BillNo, " & _
@@ -643,7 +643,7 @@ Public Class clsIRD_Nepal
                       "fdtran_info.tranunkid, " & _
                              "CASE " & _
                                  "WHEN ISNULL(fdcityledger_master.account_name, '') <> '' THEN ISNULL(fdcityledger_master.account_name, '') " & _
-                                 "ELSE ISNULL(fdguest_master.first_name + ' ' + fdguest_master.last_name, 0) " & _
+                                 "ELSE ISNULL(fdguest_master.first_name + ' ' + fdguest_master.last_name, 'Anonymous') " & _
                              "END AS Partyname, " & _
                              "CASE " & _
                                  "WHEN ISNULL(fdcityledger_master.account_name, '') <> '' THEN ISNULL(fdcityledger_master.registration_no1, '') " & _
@@ -684,7 +684,7 @@ Public Class clsIRD_Nepal
                              "fdtran_info.tranunkid, " & _
                                    "CASE " & _
                                        "WHEN ISNULL(fdcityledger_master.account_name, '') <> '' THEN ISNULL(fdcityledger_master.account_name, '') " & _
-                                       "ELSE ISNULL(fdguest_master.first_name + ' ' + fdguest_master.last_name, 0) " & _
+                                       "ELSE ISNULL(fdguest_master.first_name + ' ' + fdguest_master.last_name, 'Anonymous') " & _
                                    "END AS Partyname, " & _
                                    "CASE " & _
                                        "WHEN ISNULL(fdcityledger_master.account_name, '') <> '' THEN ISNULL(fdcityledger_master.registration_no1, '') " & _
@@ -787,7 +787,7 @@ Public Class clsIRD_Nepal
                                                       "fdtran_info.tranunkid, " & _
                                                       "CASE " & _
                                                            "WHEN ISNULL(fdcityledger_master.account_name, '') <> '' THEN ISNULL(fdcityledger_master.account_name,'') " & _
-                                                           "ELSE ISNULL(fdguest_master.first_name + ' ' + fdguest_master.last_name, 0) " & _
+                                                           "ELSE ISNULL(fdguest_master.first_name + ' ' + fdguest_master.last_name, 'Anonymous') " & _
                                                       "END AS Partyname, " & _
                                                       "ISNULL(dbo.fdguest_master.custom_no, '') AS CustPanNo, " & _
                                                       "ISNULL(fdtran_info.bill_no, '') AS BillNo, " & _
@@ -826,7 +826,7 @@ Public Class clsIRD_Nepal
                                 "SELECT fdtran_info.cancel_date AS Date, " & _
                                        "fdtran_info.tranunkid, " & _
                                        "CASE WHEN ISNULL(fdcityledger_master.account_name, '') <> '' THEN ISNULL(fdcityledger_master.account_name, '') " & _
-                                            "ELSE ISNULL(fdguest_master.first_name + ' ' + fdguest_master.last_name, 0) " & _
+                                            "ELSE ISNULL(fdguest_master.first_name + ' ' + fdguest_master.last_name, 'Anonymous') " & _
                                         "END AS Partyname, " & _
                                         "ISNULL(dbo.fdguest_master.custom_no, '') AS CustPanNo, " & _
                                         "ISNULL(bill_no, '') AS BillNo, " & _

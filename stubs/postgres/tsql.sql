@@ -18,9 +18,6 @@ CREATE FUNCTION isnull(anycompatible, anycompatible) RETURNS anycompatible
     AS $$ SELECT COALESCE($1, $2) $$ LANGUAGE sql IMMUTABLE;
 CREATE FUNCTION isnull(text, text) RETURNS text
     AS $$ SELECT COALESCE($1, $2) $$ LANGUAGE sql IMMUTABLE;
--- ISNULL(first_name + ' ' + last_name, 0)
-CREATE FUNCTION isnull(text, integer) RETURNS text
-    AS $$ SELECT COALESCE($1, $2::text) $$ LANGUAGE sql IMMUTABLE;
 
 CREATE FUNCTION getdate() RETURNS timestamp
     AS $$ SELECT localtimestamp $$ LANGUAGE sql STABLE;

@@ -155,6 +155,7 @@ Public Class clsIRD_NepalTest
         Exec("INSERT INTO fdcharges_tran (tranunkid, charge_amount, discount_amount, tax1_amount, tax2_amount, isvoid) " &
              "VALUES (@p0, @p1, @p2, @p3, @p4, @p3)", 10, 1000, 100, 0, 117)
         AddFlatDiscounts(10)
+        Exec("UPDATE fdguest_master SET last_name = NULL")
 
         Call New clsIRD_Nepal(False).SendBillViewModel(10, False)
 
@@ -166,7 +167,7 @@ Public Class clsIRD_NepalTest
         Assert.AreEqual(5650, CDbl(dicBill("taxable_sales_vat")))
         Assert.AreEqual(793, CDbl(dicBill("vat")))
         Assert.AreEqual(0, CDbl(dicBill("tax_exempted_sales")))
-        Assert.AreEqual("Sita Sharma", dicBill("buyer_name"))
+        Assert.AreEqual("Anonymous", dicBill("buyer_name"))
         Assert.AreEqual("302345678", dicBill("buyer_pan"))
         Assert.AreEqual("B-10", dicBill("invoice_number"))
         Assert.AreEqual("2080.10.22", dicBill("invoice_date"))
@@ -193,6 +194,7 @@ Public Class clsIRD_NepalTest
         Assert.AreEqual("R-2", dicPos("ref_invoice_number"))
         Assert.AreEqual("Wrong table", dicPos("reason_for_return"))
         Assert.AreEqual(1280, CDbl(dicPos("total_sales")))
+        Assert.AreEqual("Sita Sharma", dicFd("buyer_name"))
         Assert.AreEqual("CN-11", dicFd("credit_note_number"))
         Assert.AreEqual("B-11", dicFd("ref_invoice_number"))
         Assert.AreEqual("Guest disputed", dicFd("reason_for_return"))

@@ -985,7 +985,7 @@ Public Class clsIRD_Nepal
 
                 objBV.invoice_number = drRow("invoice_number")
                 ' The invoice date is sent in the Nepali calendar via the DateMiti lookup. A date
-                ' with no DateMiti entry comes out as 0001.01.01.
+                ' with no DateMiti entry throws, and the bill is not sent.
                 objBV.invoice_date = Format(GetNepaliDate(drRow("invoice_date")), "yyyy.MM.dd")
 
                 objBV.isrealtime = drRow("isrealtime")
@@ -1126,10 +1126,9 @@ Public Class clsIRD_Nepal
                 Throw New eZeeCommonLib.DataOperationException(objData.ErrorNumber, objData.ErrorMessage)
             End If
 
-            ' When DateMiti has no row for the date, Rows(0) throws and the error is shown. The
-            ' function then ends without a Return, so it yields Date's default of 1 January of
-            ' year 1 at midnight. A NULL M_Miti skips the conversion and returns that same
-            ' default, which callers format as 0001.01.01.
+            ' When DateMiti has no row for the date, Rows(0) throws; the error is shown and
+            ' thrown on to the caller. A NULL M_Miti skips the conversion and returns Date's
+            ' default of 1 January of year 1 at midnight, which callers format as 0001.01.01.
             If IsDBNull(ds.Tables(0).Rows(0).Item(0)) = False Then
                 Try
                     ' Succeeds when M_Miti holds a date, or text the current culture reads as a
@@ -1138,10 +1137,10 @@ Public Class clsIRD_Nepal
                 Catch ex As Exception
                     Dim dtTemp As String() = CStr(ds.Tables(0).Rows(0).Item(0)).Split(CChar("/"))
                     ' This fallback runs when M_Miti cannot be converted directly. The value is
-                    ' split on '/'; the third part becomes the year, the second the month, and the
-                    ' day is always 1. Parts 15, 05 and 2080 therefore give 1 May 2080, and the
-                    ' first part is ignored. Fewer than three parts throws into the outer Catch.
-                    dtConvertedDate = New Date(CInt(dtTemp(2)), CInt(dtTemp(1)), Integer.Parse(1))
+                    ' split on '/'; the third part becomes the year, the second the month and the
+                    ' first the day. Parts 15, 05 and 2080 therefore give 15 May 2080. Fewer than
+                    ' three parts throws into the outer Catch.
+                    dtConvertedDate = New Date(CInt(dtTemp(2)), CInt(dtTemp(1)), CInt(dtTemp(0)))
                 End Try
                 dtConvertedDate = eZeeDate.ReplaceTime(dtConvertedDate, dtEnglishDate)
             End If
@@ -1149,6 +1148,7 @@ Public Class clsIRD_Nepal
             Return dtNepaliDate
         Catch ex As Exception
             DisplayError.Show("GetNepaliDate", mstrModuleName, ex)
+            Throw
         Finally
             objData = Nothing
         End Try

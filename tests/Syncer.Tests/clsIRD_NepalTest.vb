@@ -262,16 +262,16 @@ Public Class clsIRD_NepalTest
         Dim objIRD As New clsIRD_Nepal
 
         Assert.AreEqual(#10/6/2080 2:30:00 PM#, objIRD.GetNepaliDate(#1/20/2024 2:30:00 PM#))
-        ' Text that does not read as a date: year and month from its last two parts, day 1.
-        Assert.AreEqual(#5/1/2080 9:15:00 AM#, objIRD.GetNepaliDate(#2/1/2024 9:15:00 AM#))
-        Assert.AreEqual(New Date, objIRD.GetNepaliDate(#3/1/2024#))
+        ' Text that does not read as a date: day, month and year from its three parts.
+        Assert.AreEqual(#5/15/2080 9:15:00 AM#, objIRD.GetNepaliDate(#2/1/2024 9:15:00 AM#))
+        Assert.Throws(Of IndexOutOfRangeException)(Sub() objIRD.GetNepaliDate(#3/1/2024#))
     End Sub
 
     <Test>
     Public Sub WriteLogRecordsTheMaskedRequestAndTheAnswer()
         Dim strLog As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Log", "IRD_Nepal_Log.txt")
         If File.Exists(strLog) Then File.Delete(strLog)
-        AddReceipt(4, #1/20/2024#, 0)
+        AddReceipt(4, Today, 0)
         mobjApi.Answer = "200 saved"
 
         Call New clsIRD_Nepal(True).SendBillViewModel(4, False)

@@ -19,6 +19,7 @@ namespace org.vallerel.bkt.core.test {
 		public void init() {
 			leftRoot = FileMeta.CreateRoot("r1");
 			rightRoot = FileMeta.CreateRoot("r2");
+			s1 = s2 = new SyncPolicy();
 			// Left and right nodes get the same names ("d0", "f0", ...) so findMatch pairs them by
 			// name and kind.
 			for (int i = 0; i < size; i++) {

@@ -91,15 +91,15 @@ Public Class clsIRD_NepalTest
     End Sub
 
     ''' <summary>
-    ''' The 'F/Y' fiscal year of today, in which credit notes and the lists are sent: it turns over after March.
-    ''' </summary>
-    ''' <summary>
     ''' Flat discounts of 150 and 50 on that stay.
     ''' </summary>
     Private Shared Sub AddFlatDiscounts(ByVal intId As Integer)
         Exec("INSERT INTO fddiscount_tran (tranunkid, discount_amount) VALUES (@p0, @p1), (@p0, @p2)", intId, 150, 50)
     End Sub
 
+    ''' <summary>
+    ''' The 'F/Y' fiscal year of today, in which credit notes and the lists are sent: it turns over after March.
+    ''' </summary>
     Private Shared Function FiscalYear() As String
         Dim intYear As Integer = If(Today.Month <= 3, Today.Year - 1, Today.Year)
         Return "F/Y " & intYear & "-" & (intYear Mod 100 + 1)

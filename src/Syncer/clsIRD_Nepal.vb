@@ -220,8 +220,9 @@ Public Class clsIRD_Nepal
                 ' discount 500, FlatDiscount 200, tax1 450 and tax2 676 give total_sales 5626,
                 ' taxable_sales_vat 4750 and tax_exempted_sales 0. With tax2 = 0 the same row
                 ' counts 4950 as exempt. FlatDiscount sums the transaction's fddiscount_tran rows
-                ' and comes off taxable_sales_vat once, when a row is taxable. A guest with no custom_no is sent with an empty buyer_pan,
-                ' because the inner query already turns NULL into ''.
+                ' and comes off taxable_sales_vat once, when a row is taxable. A guest with no
+                ' custom_no is sent with an empty buyer_pan, because the inner query already turns
+                ' NULL into ''.
                 strQ = "SELECT " & _
                     "(SELECT hotel_registration5 FROM cfhotel_master) AS seller_pan, " & _
                              "ISNULL(a.CustPanNo,'123456789') AS buyer_pan, " & _

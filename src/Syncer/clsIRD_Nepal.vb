@@ -958,7 +958,6 @@ Public Class clsIRD_Nepal
             objURI = New Uri(New Uri(Parameter._Object._IRDNepalURL), "/api/bill")
             objJS_Serializer = New JavaScriptSerializer
             objNGWC = New NGWebClient
-            dsData = New DataSet
 
             ' If the query returned a DataSet with no table, Tables(0) below throws into the
             ' Catch. A record that yields no row (voided, not checked out, or zero rent) sends
@@ -1044,7 +1043,6 @@ Public Class clsIRD_Nepal
             objURI = New Uri(New Uri(Parameter._Object._IRDNepalURL), "/api/billreturn")
             objJS_Serializer = New JavaScriptSerializer
             objNGWC = New NGWebClient
-            dsData = New DataSet
 
             dsData = GetDataBillViewReturnModel(intUnkId, blnIsRealTime)
 

@@ -1112,7 +1112,6 @@ Public Class clsIRD_Nepal
         ' the field would replace the caller's object mid-build.
         Dim objData As New eZeeCommonLib.clsDataOperation
         Dim ds As New DataSet
-        Dim dtNepaliDate As Date
         Dim dtConvertedDate As Date
         Try
             objData.AddParameter("@NepaliDate", SqlDbType.NVarChar, eZeeDataType.DATETIME_SIZE, eZeeDate.convertDate(dtEnglishDate))
@@ -1143,8 +1142,7 @@ Public Class clsIRD_Nepal
                 End Try
                 dtConvertedDate = eZeeDate.ReplaceTime(dtConvertedDate, dtEnglishDate)
             End If
-            dtNepaliDate = dtConvertedDate
-            Return dtNepaliDate
+            Return dtConvertedDate
         Catch ex As Exception
             DisplayError.Show("GetNepaliDate", mstrModuleName, ex)
             Throw

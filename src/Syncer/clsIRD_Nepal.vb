@@ -53,7 +53,7 @@ Public Class clsIRD_Nepal
     ''' </summary>
     Private ReadOnly mstrModuleName As String = "clsIRD_Nepal"
 #End Region
-#Region "Contructor"
+#Region "Constructor"
     ''' <summary>
     ''' IsPOS is fixed for the life of the instance. True selects posreceipt_master by receiptunkid;
     ''' False selects fdtran_info by tranunkid.

@@ -100,7 +100,7 @@ namespace org.vallerel.bkt.core.test {
 		/// Missing some file and some. Missing + Partial match
 		/// </summary>
 		[Test]
-		public void PartionMissing2() {
+		public void PartialMissing2() {
 			leftRoot.AddItem(new FileMeta[] { ldirs[0], ldirs[1] });
 			ldirs[0].AddItem(new FileMeta[] { lfiles[0], lfiles[1], lfiles[2] });
 			rightRoot.AddItem(new FileMeta[] { rdirs[0], rdirs[1] });
@@ -119,7 +119,7 @@ namespace org.vallerel.bkt.core.test {
 		/// Missing some file at the end, but with DeleteExtra is turned on
 		/// </summary>
 		[Test]
-		public void DeleteEtra() {
+		public void DeleteExtra() {
 			leftRoot.AddItem(new FileMeta[] { ldirs[0], ldirs[1], ldirs[2], lfiles[2] });
 			ldirs[0].AddItem(new FileMeta[] { lfiles[0], lfiles[1] });
 			rightRoot.AddItem(new FileMeta[] { ldirs[1], lfiles[2] });
